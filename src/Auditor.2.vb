@@ -13,14 +13,6 @@ Imports System.Security.Cryptography
 Partial Public Class Auditor
     Inherits System.ServiceProcess.ServiceBase
 
-#Region " Component Designer generated code "
-    ''' <summary>
-    ''' Two control characters that end each message; HandleDeleteRx searches for this pair.
-    ''' </summary>
-    Private Const EOFMarker As String = Chr(3) & Chr(4)
-
-#End Region
-
 
 #Region "Partial Handlers"
 

@@ -345,32 +345,32 @@ Partial Public Class Auditor
                                     .AddWithValue("@DateCreated", Now)
                                     .AddWithValue("@SupplierID", 0)
 
-                                    ' VALTEVIK. quantity of zero for noly RX's so they ring up with as "MISC" department
-                                    If m_PMSPartner = "VALTEVIK" And bItemExists And iItemQty = 0 Then
+                                    ' FHCP. quantity of zero for noly RX's so they ring up with as "MISC" department
+                                    If m_PMSPartner = "FHCP" And bItemExists And iItemQty = 0 Then
                                         .AddWithValue("@Quantity", 0)
                                     Else
                                         .AddWithValue("@Quantity", 1)
                                     End If
 
-                                    ' VALTEVIK. set correct department for TEST and VACC RX. 
+                                    ' FHCP. set correct department for TEST and VACC RX. 
                                     ' Lookup correct RX category 
-                                    If m_PMSPartner = "VALTEVIK" Then
+                                    If m_PMSPartner = "FHCP" Then
                                         ' Substring needs at least two characters in msg(0). A
                                         ' blank Rx field arrives as a single space, so this throws
                                         ' and rolls back.
                                         If msg(0).Substring(0, 2) = "10" Then
-                                            LookupDeptVALTEVIK("10")
+                                            LookupDeptFHCP("10")
                                         ElseIf msg(0).Substring(0, 2) = "02" Then
-                                            LookupDeptVALTEVIK("02")
+                                            LookupDeptFHCP("02")
                                         Else
-                                            LookupDeptVALTEVIK("00")
+                                            LookupDeptFHCP("00")
                                         End If
 
                                         ' Both lookups run before @DepartmentID and @CategoryID
                                         ' are read. Any change they make to m_DeptID or m_CatID
                                         ' applies to this fill, but not to the Dept/Cat values
                                         ' already logged above.
-                                        LookupCatVALTEVIK(CInt(m_DeptID))
+                                        LookupCatFHCP(CInt(m_DeptID))
 
                                     End If
                                     ' A non-numeric m_DeptID or m_CatID throws here and rolls back
@@ -671,9 +671,9 @@ Partial Public Class Auditor
                                     With sqlQuery7.Parameters
                                         .AddWithValue("@Company", "")
 
-                                        ' For VALTEVIK the phPass value goes to CustomText5 instead
+                                        ' For FHCP the phPass value goes to CustomText5 instead
                                         ' of CustomNumber1.
-                                        If m_PMSPartner = "VALTEVIK" Then
+                                        If m_PMSPartner = "FHCP" Then
                                             .AddWithValue("@CustomNumber1", 0)
                                         Else
                                             .AddWithValue("@CustomNumber1", phPass)
@@ -688,8 +688,8 @@ Partial Public Class Auditor
                                         .AddWithValue("@CustomText3", "")
                                         .AddWithValue("@CustomText4", "")
 
-                                        ' VALTEVIK save patient id in CustomText5
-                                        If m_PMSPartner = "VALTEVIK" Then
+                                        ' FHCP save patient id in CustomText5
+                                        If m_PMSPartner = "FHCP" Then
                                             .AddWithValue("@CustomText5", phPass)
                                         Else
                                             .AddWithValue("@CustomText5", "")

@@ -12,12 +12,6 @@ Partial Public Class Auditor
     Inherits System.ServiceProcess.ServiceBase
 
     ''' <summary>
-    ''' Messages end with these two control characters. HandleSendCust keeps only the text before
-    ''' them.
-    ''' </summary>
-    Private Const EOFMarker As String = Chr(3) + Chr(4)
-
-    ''' <summary>
     ''' Parses one SendCust record out of commBuffer. It either submits the record to the web
     ''' service (posSystem "CashierLive") or upserts it into Customer. It then links the listed
     ''' dependents and zeroes accounts still linked but no longer listed. Every exception is logged

@@ -5,8 +5,6 @@ Imports AuditorNET.AuditorWS
 Partial Public Class Auditor
     Inherits System.ServiceProcess.ServiceBase
 
-    Private Const EOFMarker As String = Chr(3) + Chr(4)
-
     'PMSPartner params
     '-----------------------------------------------------------------
 

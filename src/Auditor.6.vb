@@ -4,11 +4,6 @@ Imports System.Data.SqlClient
 Partial Public Class Auditor
     Inherits System.ServiceProcess.ServiceBase
 
-    ''' <summary>
-    ''' Two control characters that end a message.
-    ''' </summary>
-    Private Const EOFMarker As String = Chr(3) & Chr(4)
-
 
 
     ''' <summary>

@@ -499,6 +499,67 @@ Partial Public Class Auditor
         Dim fullCandidate As String = Path.GetFullPath(candidate)
         Return fullCandidate.StartsWith(fullBase, StringComparison.OrdinalIgnoreCase)
     End Function
+
+    ''' <summary>
+    ''' Draws the signature points "x,y;x,y;;x,y" as black lines on a white bitmap; an empty
+    ''' point lifts the pen. Saves the bitmap as a JPEG at imagePath and returns its bytes, or
+    ''' returns Nothing and writes no file when the text holds no point.
+    ''' </summary>
+    Private Function CoordToImage(ByVal points As String, ByVal imagePath As String, ByVal width As Integer, ByVal height As Integer) As Byte()
+        Dim strokes As New List(Of List(Of Point))
+        Dim stroke As New List(Of Point)
+        strokes.Add(stroke)
+        For Each pointText As String In Split(points, ";")
+            Dim xy() As String = Split(pointText, ",")
+            If xy.Length = 2 AndAlso IsNumeric(xy(0)) AndAlso IsNumeric(xy(1)) Then
+                stroke.Add(New Point(CInt(xy(0)), CInt(xy(1))))
+            ElseIf stroke.Count > 0 Then
+                stroke = New List(Of Point)
+                strokes.Add(stroke)
+            End If
+        Next
+        If strokes(0).Count = 0 Then Return Nothing
+
+        Using bmp As New Bitmap(width, height), g As Graphics = Graphics.FromImage(bmp), blackPen As New Pen(Color.Black, 2)
+            g.Clear(Color.White)
+            For Each line As List(Of Point) In strokes
+                If line.Count > 1 Then g.DrawLines(blackPen, line.ToArray())
+            Next
+            Using ms As New MemoryStream()
+                bmp.Save(ms, Imaging.ImageFormat.Jpeg)
+                File.WriteAllBytes(imagePath, ms.ToArray())
+                Return ms.ToArray()
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' "Y" in any case is True; anything else is False.
+    ''' </summary>
+    Private Function YNtobln(ByVal value As String) As Boolean
+        Return UCase(value) = "Y"
+    End Function
+
+    ''' <summary>
+    ''' The Mod 10 (Luhn) check digit of the digits in code, as one character.
+    ''' </summary>
+    Private Function Mod10CheckDigit(ByVal code As String) As String
+        Dim sum As Integer = 0
+        Dim doubleIt As Boolean = True
+        For i As Integer = Len(code) To 1 Step -1
+            Dim c As Char = GetChar(code, i)
+            If Char.IsDigit(c) Then
+                Dim digit As Integer = AscW(c) - AscW("0"c)
+                If doubleIt Then
+                    digit *= 2
+                    If digit > 9 Then digit -= 9
+                End If
+                sum += digit
+                doubleIt = Not doubleIt
+            End If
+        Next
+        Return CStr((10 - sum Mod 10) Mod 10)
+    End Function
 #End Region
 
 #Region "DB and Operational Functions"

@@ -458,6 +458,19 @@ Partial Public Class Auditor
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The acknowledgement of a framed message: the keyword and the first field of the message
+    ''' between the markers, or "" for a buffer without both markers.
+    ''' </summary>
+    Private Function CreateAudResp(ByVal buffer As String) As String
+        Dim bofPos As Integer = InStr(buffer, BOFMarker)
+        Dim eofPos As Integer = InStr(buffer, EOFMarker)
+        If bofPos = 0 Or eofPos < bofPos Then Return ""
+        Dim fields() As String = Split(Mid(buffer, bofPos + BOFMarker.Length, eofPos - bofPos - BOFMarker.Length), _dataSep)
+        Dim firstField As String = If(fields.Length > 1, fields(1), "")
+        Return BOFMarker & "AudResp" & _dataSep & fields(0) & _dataSep & firstField & _dataSep & EOFMarker
+    End Function
+
     Private Sub Send(ByVal client As Socket, ByVal data As String)
         '  Convert the string data to byte data using ASCII encoding.
         Try

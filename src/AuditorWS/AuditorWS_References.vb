@@ -608,6 +608,500 @@ Namespace AuditorWS
     ''' This is handed to SubmitSendCustCompletedEventHandler when an asynchronous call ends. It
     ''' carries the service's result, or the error or cancellation in its place.
     ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.7.2612.0"), _
+     System.SerializableAttribute(), _
+     System.Diagnostics.DebuggerStepThroughAttribute(), _
+     System.ComponentModel.DesignerCategoryAttribute("code"), _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/CashRegister2")> _
+    Public Class SendCust
+
+        Private blnAccountActiveField As Boolean
+
+        Private blnAccountActiveFieldSpecified As Boolean
+
+        Private blnChargeAccountField As Boolean
+
+        Private blnChargeAccountFieldSpecified As Boolean
+
+        Private blnEZCapField As Boolean
+
+        Private blnEZCapFieldSpecified As Boolean
+
+        Private blnHIPAAField As Boolean
+
+        Private blnHIPAAFieldSpecified As Boolean
+
+        Private blnTaxExemptField As Boolean
+
+        Private blnTaxExemptFieldSpecified As Boolean
+
+        Private dDOBField As Date
+
+        Private dDOBFieldSpecified As Boolean
+
+        Private numARBalanceField As Double
+
+        Private numARBalanceFieldSpecified As Boolean
+
+        Private numCreditLimitField As Double
+
+        Private numCreditLimitFieldSpecified As Boolean
+
+        Private sAccountField As String
+
+        Private sAddress1Field As String
+
+        Private sAddress2Field As String
+
+        Private sCityField As String
+
+        Private sFirstNameField As String
+
+        Private sLastNameField As String
+
+        Private sMasterAccountField As String
+
+        Private sPatientNotesField As String
+
+        Private sPhone1Field As String
+
+        Private sPhone2Field As String
+
+        Private sRowIDField As String
+
+        Private sStateField As String
+
+        Private sZipField As String
+
+        Public Property blnAccountActive() As Boolean
+            Get
+                Return Me.blnAccountActiveField
+            End Get
+            Set(ByVal value As Boolean)
+                Me.blnAccountActiveField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlIgnoreAttribute()>
+        Public Property blnAccountActiveSpecified() As Boolean
+            Get
+                Return Me.blnAccountActiveFieldSpecified
+            End Get
+            Set(ByVal value As Boolean)
+                Me.blnAccountActiveFieldSpecified = value
+            End Set
+        End Property
+
+        Public Property blnChargeAccount() As Boolean
+            Get
+                Return Me.blnChargeAccountField
+            End Get
+            Set(ByVal value As Boolean)
+                Me.blnChargeAccountField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlIgnoreAttribute()>
+        Public Property blnChargeAccountSpecified() As Boolean
+            Get
+                Return Me.blnChargeAccountFieldSpecified
+            End Get
+            Set(ByVal value As Boolean)
+                Me.blnChargeAccountFieldSpecified = value
+            End Set
+        End Property
+
+        Public Property blnEZCap() As Boolean
+            Get
+                Return Me.blnEZCapField
+            End Get
+            Set(ByVal value As Boolean)
+                Me.blnEZCapField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlIgnoreAttribute()>
+        Public Property blnEZCapSpecified() As Boolean
+            Get
+                Return Me.blnEZCapFieldSpecified
+            End Get
+            Set(ByVal value As Boolean)
+                Me.blnEZCapFieldSpecified = value
+            End Set
+        End Property
+
+        Public Property blnHIPAA() As Boolean
+            Get
+                Return Me.blnHIPAAField
+            End Get
+            Set(ByVal value As Boolean)
+                Me.blnHIPAAField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlIgnoreAttribute()>
+        Public Property blnHIPAASpecified() As Boolean
+            Get
+                Return Me.blnHIPAAFieldSpecified
+            End Get
+            Set(ByVal value As Boolean)
+                Me.blnHIPAAFieldSpecified = value
+            End Set
+        End Property
+
+        Public Property blnTaxExempt() As Boolean
+            Get
+                Return Me.blnTaxExemptField
+            End Get
+            Set(ByVal value As Boolean)
+                Me.blnTaxExemptField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlIgnoreAttribute()>
+        Public Property blnTaxExemptSpecified() As Boolean
+            Get
+                Return Me.blnTaxExemptFieldSpecified
+            End Get
+            Set(ByVal value As Boolean)
+                Me.blnTaxExemptFieldSpecified = value
+            End Set
+        End Property
+
+        Public Property dDOB() As Date
+            Get
+                Return Me.dDOBField
+            End Get
+            Set(ByVal value As Date)
+                Me.dDOBField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlIgnoreAttribute()>
+        Public Property dDOBSpecified() As Boolean
+            Get
+                Return Me.dDOBFieldSpecified
+            End Get
+            Set(ByVal value As Boolean)
+                Me.dDOBFieldSpecified = value
+            End Set
+        End Property
+
+        Public Property numARBalance() As Double
+            Get
+                Return Me.numARBalanceField
+            End Get
+            Set(ByVal value As Double)
+                Me.numARBalanceField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlIgnoreAttribute()>
+        Public Property numARBalanceSpecified() As Boolean
+            Get
+                Return Me.numARBalanceFieldSpecified
+            End Get
+            Set(ByVal value As Boolean)
+                Me.numARBalanceFieldSpecified = value
+            End Set
+        End Property
+
+        Public Property numCreditLimit() As Double
+            Get
+                Return Me.numCreditLimitField
+            End Get
+            Set(ByVal value As Double)
+                Me.numCreditLimitField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlIgnoreAttribute()>
+        Public Property numCreditLimitSpecified() As Boolean
+            Get
+                Return Me.numCreditLimitFieldSpecified
+            End Get
+            Set(ByVal value As Boolean)
+                Me.numCreditLimitFieldSpecified = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sAccount() As String
+            Get
+                Return Me.sAccountField
+            End Get
+            Set(ByVal value As String)
+                Me.sAccountField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sAddress1() As String
+            Get
+                Return Me.sAddress1Field
+            End Get
+            Set(ByVal value As String)
+                Me.sAddress1Field = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sAddress2() As String
+            Get
+                Return Me.sAddress2Field
+            End Get
+            Set(ByVal value As String)
+                Me.sAddress2Field = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sCity() As String
+            Get
+                Return Me.sCityField
+            End Get
+            Set(ByVal value As String)
+                Me.sCityField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sFirstName() As String
+            Get
+                Return Me.sFirstNameField
+            End Get
+            Set(ByVal value As String)
+                Me.sFirstNameField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sLastName() As String
+            Get
+                Return Me.sLastNameField
+            End Get
+            Set(ByVal value As String)
+                Me.sLastNameField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sMasterAccount() As String
+            Get
+                Return Me.sMasterAccountField
+            End Get
+            Set(ByVal value As String)
+                Me.sMasterAccountField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sPatientNotes() As String
+            Get
+                Return Me.sPatientNotesField
+            End Get
+            Set(ByVal value As String)
+                Me.sPatientNotesField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sPhone1() As String
+            Get
+                Return Me.sPhone1Field
+            End Get
+            Set(ByVal value As String)
+                Me.sPhone1Field = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sPhone2() As String
+            Get
+                Return Me.sPhone2Field
+            End Get
+            Set(ByVal value As String)
+                Me.sPhone2Field = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sRowID() As String
+            Get
+                Return Me.sRowIDField
+            End Get
+            Set(ByVal value As String)
+                Me.sRowIDField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sState() As String
+            Get
+                Return Me.sStateField
+            End Get
+            Set(ByVal value As String)
+                Me.sStateField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sZip() As String
+            Get
+                Return Me.sZipField
+            End Get
+            Set(ByVal value As String)
+                Me.sZipField = value
+            End Set
+        End Property
+    End Class
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.7.2612.0"), _
+     System.SerializableAttribute(), _
+     System.Diagnostics.DebuggerStepThroughAttribute(), _
+     System.ComponentModel.DesignerCategoryAttribute("code"), _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/CashRegister2")> _
+    Public Class SendRx_Response
+
+        Private sStatusField As String
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sStatus() As String
+            Get
+                Return Me.sStatusField
+            End Get
+            Set(ByVal value As String)
+                Me.sStatusField = value
+            End Set
+        End Property
+    End Class
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.7.2612.0"), _
+     System.SerializableAttribute(), _
+     System.Diagnostics.DebuggerStepThroughAttribute(), _
+     System.ComponentModel.DesignerCategoryAttribute("code"), _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/CashRegister2")> _
+    Public Class SendCharge
+
+        Private dPayDateField As Date
+
+        Private dPayDateFieldSpecified As Boolean
+
+        Private oTypeField As ChargeType
+
+        Private oTypeFieldSpecified As Boolean
+
+        Private sAmountField As String
+
+        Private sMasterAccountField As String
+
+        Private sPayDescriptionField As String
+
+        Private oSubAccountsField As String()
+
+        Public Property dPayDate() As Date
+            Get
+                Return Me.dPayDateField
+            End Get
+            Set(ByVal value As Date)
+                Me.dPayDateField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlIgnoreAttribute()>
+        Public Property dPayDateSpecified() As Boolean
+            Get
+                Return Me.dPayDateFieldSpecified
+            End Get
+            Set(ByVal value As Boolean)
+                Me.dPayDateFieldSpecified = value
+            End Set
+        End Property
+
+        Public Property oType() As ChargeType
+            Get
+                Return Me.oTypeField
+            End Get
+            Set(ByVal value As ChargeType)
+                Me.oTypeField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlIgnoreAttribute()>
+        Public Property oTypeSpecified() As Boolean
+            Get
+                Return Me.oTypeFieldSpecified
+            End Get
+            Set(ByVal value As Boolean)
+                Me.oTypeFieldSpecified = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sAmount() As String
+            Get
+                Return Me.sAmountField
+            End Get
+            Set(ByVal value As String)
+                Me.sAmountField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sMasterAccount() As String
+            Get
+                Return Me.sMasterAccountField
+            End Get
+            Set(ByVal value As String)
+                Me.sMasterAccountField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(IsNullable:=True)>
+        Public Property sPayDescription() As String
+            Get
+                Return Me.sPayDescriptionField
+            End Get
+            Set(ByVal value As String)
+                Me.sPayDescriptionField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlArrayAttribute(IsNullable:=True), System.Xml.Serialization.XmlArrayItemAttribute([Namespace]:="http://schemas.microsoft.com/2003/10/Serialization/Arrays")>
+        Public Property oSubAccounts() As String()
+            Get
+                Return Me.oSubAccountsField
+            End Get
+            Set(ByVal value As String())
+                Me.oSubAccountsField = value
+            End Set
+        End Property
+    End Class
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.7.2612.0"), _
+     System.SerializableAttribute(), _
+     System.Diagnostics.DebuggerStepThroughAttribute(), _
+     System.ComponentModel.DesignerCategoryAttribute("code"), _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/CashRegister2")> _
+    Public Class SendCharge_Response
+    End Class
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.7.2612.0"), _
+     System.SerializableAttribute(), _
+     System.Diagnostics.DebuggerStepThroughAttribute(), _
+     System.ComponentModel.DesignerCategoryAttribute("code"), _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/CashRegister2")> _
+    Public Class POSRequest
+    End Class
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.7.2612.0"), _
+     System.SerializableAttribute(), _
+     System.Diagnostics.DebuggerStepThroughAttribute(), _
+     System.ComponentModel.DesignerCategoryAttribute("code"), _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/CashRegister2")> _
+    Public Class Poll_Response
+    End Class
+
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.2558.0"), _
      System.Diagnostics.DebuggerStepThroughAttribute(), _
      System.ComponentModel.DesignerCategoryAttribute("code")> _

@@ -1,0 +1,35 @@
+Option Strict On
+Option Explicit On
+
+Namespace My
+
+    ''' <summary>
+    ''' The application settings of AuditorNET. The handlers replace the web service address with
+    ''' the setting POSWebServiceURL before each call.
+    ''' </summary>
+    <Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(), _
+     Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "16.0.0.0"), _
+     Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
+    Partial Friend NotInheritable Class MySettings
+        Inherits Global.System.Configuration.ApplicationSettingsBase
+
+        Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings()), MySettings)
+
+        Public Shared ReadOnly Property [Default]() As MySettings
+            Get
+                Return defaultInstance
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl), _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://localhost/CashierLive/Auditor.svc")> _
+        Public ReadOnly Property AuditorNET_AuditorWS1_Auditor() As String
+            Get
+                Return CType(Me("AuditorNET_AuditorWS1_Auditor"), String)
+            End Get
+        End Property
+    End Class
+
+End Namespace
