@@ -82,7 +82,7 @@ Partial Public Class Auditor
                         End If
                         If IsNumeric(aryDeletedRx(21)) Then .numCreditLimit = aryDeletedRx(21) Else .numCreditLimit = 0
                         .numCreditLimitSpecified = True
-                        If IsNumeric(aryDeletedRx(5)) Then .numPatientResp = aryDeletedRx(5) Else .numPatientResp = 0
+                        If IsNumeric(aryDeletedRx(7)) Then .numPatientResp = aryDeletedRx(7) Else .numPatientResp = 0
                         .numPatientRespSpecified = True
                         If IsNumeric(aryDeletedRx(6)) Then .numTotalPrice = aryDeletedRx(6) Else .numTotalPrice = 0
                         .numTotalPriceSpecified = True

@@ -40,10 +40,11 @@ Partial Public Class Auditor
         Dim sSubAccounts() As String
 
         Try
-            ' Takes the text after the first EOF marker. Without a marker, index 1 does not exist
-            ' and the outer Catch logs the message and drops it.
+            ' Splits at the EOF marker. The text after the first marker is read only when a
+            ' SendCharge follows an earlier message; a single message is parsed from commBuffer
+            ' below. Without a marker, index 1 does not exist and the outer Catch logs the message
+            ' and drops it.
             tempStrings = Split(commBuffer, EOFMarker)
-            commBuffer = tempStrings(1)
 
             If InStr(tempStrings(1), "SendCharge") <> 0 Then
                 ' InStr is 1-based and "SendCharge" is 10 characters, so this also drops the one
