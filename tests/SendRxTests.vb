@@ -63,3 +63,19 @@ Public Class SendRxWithoutCheckDigitTests
     End Sub
 
 End Class
+
+''' <summary>A statement that fails in the database undoes the SendRx transaction.</summary>
+Public Class SendRxRollbackTests
+
+    <Fact>
+    Public Sub AFailingFillRollsBackTheItemAndIsLogged()
+        Using store As New ServiceHost(New Dictionary(Of String, String))
+            store.Execute("DROP TABLE NLTransaction")
+            store.Handle(RxMessage("SendRx"))
+
+            Assert.Equal(0, CInt(store.Scalar("SELECT COUNT(*) FROM Item")))
+            Assert.Contains(store.EventLog(), Function(e) e.Item1 = EventLogEntryType.Error AndAlso e.Item2.StartsWith("ERROR! HandleSendRx - in connection"))
+        End Using
+    End Sub
+
+End Class
