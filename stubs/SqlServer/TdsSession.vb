@@ -187,29 +187,15 @@ Public Class TdsSession
                         End Select
                         Return BitConverter.ToInt64(data, 0)
                     Case &H68 : Return CLng(data(0))
-                    Case &H6D : Return If(data.Length = 4, CDbl(BitConverter.ToSingle(data, 0)), BitConverter.ToDouble(data, 0))
-                    Case Else
-                        If data.Length = 4 Then Return DateText(FromDays(BitConverter.ToUInt16(data, 0), BitConverter.ToUInt16(data, 2) * 18000L))
-                        Return DateText(FromDays(BitConverter.ToInt32(data, 0), BitConverter.ToUInt32(data, 4)))
+                    Case &H6D : Return BitConverter.ToDouble(data, 0)
+                    Case Else : Return DateText(FromDays(BitConverter.ToInt32(data, 0), BitConverter.ToUInt32(data, 4)))
                 End Select
-            Case &H6A, &H6C
-                reader.ReadBytes(2)
-                Dim scale As Byte = reader.ReadByte()
-                Dim data As Byte() = reader.ReadBytes(reader.ReadByte())
-                If data.Length = 0 Then Return DBNull.Value
-                Dim magnitude As Decimal = 0
-                For i As Integer = data.Length - 1 To 1 Step -1
-                    magnitude = magnitude * 256 + data(i)
-                Next
-                Return CDbl(If(data(0) = 1, magnitude, -magnitude)) / Math.Pow(10, scale)
-            Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD
+            Case &HE7, &HA5
                 Dim maxLength As UShort = reader.ReadUInt16()
-                Dim isText As Boolean = type <> &HA5 AndAlso type <> &HAD
-                If isText Then reader.ReadBytes(5)
+                If type = &HE7 Then reader.ReadBytes(5)
                 Dim data As Byte() = If(maxLength = &HFFFF, ReadPlp(reader), ReadShortData(reader))
                 If data Is Nothing Then Return DBNull.Value
-                If Not isText Then Return data
-                Return If(type = &HE7 OrElse type = &HEF, Encoding.Unicode.GetString(data), Encoding.GetEncoding(1252).GetString(data))
+                Return If(type = &HE7, CObj(Encoding.Unicode.GetString(data)), data)
         End Select
         Throw New InvalidDataException("Parameter type " & type & " is not supported")
     End Function
@@ -235,7 +221,6 @@ Public Class TdsSession
         Dim descriptor As Byte() = BVarByte(BitConverter.GetBytes(transactionId))
         Select Case request
             Case 5
-                EndTransaction("ROLLBACK")
                 transactionId += 1
                 inTransaction = True
                 reply.EnvChange(8, BVarByte(BitConverter.GetBytes(transactionId)), BVarByte(New Byte() {}))
@@ -278,11 +263,11 @@ Public Class TdsSession
                     Dim count As Integer = RunStatement(statement, parameters, reply)
                     reply.Done(doneToken, more Or DoneCount, CmdSelect, count)
                 Else
-                    If inTransaction AndAlso Not writeBegun AndAlso Not statement.StartsWith("SET ", StringComparison.OrdinalIgnoreCase) Then
+                    If inTransaction AndAlso Not writeBegun Then
                         RunStatement("BEGIN IMMEDIATE", parameters, Nothing)
                         writeBegun = True
                     End If
-                    Dim count As Integer = If(statement.StartsWith("SET ", StringComparison.OrdinalIgnoreCase), 0, RunStatement(statement, parameters, Nothing))
+                    Dim count As Integer = RunStatement(statement, parameters, Nothing)
                     reply.Done(doneToken, more Or DoneCount, 0, count)
                 End If
             Catch ex As Exception
