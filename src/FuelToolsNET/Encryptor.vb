@@ -12,10 +12,8 @@ Namespace FuelToolsNET
             Rijndael
         End Enum
 
-        Private ReadOnly m_Provider As Providers
-
+        ''' <summary>Rijndael is the one provider there is, so the choice needs no keeping.</summary>
         Public Sub New(ByVal provider As Providers)
-            m_Provider = provider
         End Sub
 
         ''' <summary>
