@@ -288,11 +288,11 @@ Partial Public Class Auditor
 
                             sSql = String.Empty
                         End Using
+                        myTrans.Commit()
                     Catch ex As Exception
                         myTrans.Rollback()
                         mylogger.LogMessage(String.Format("ERROR! HandleDeleteRx - in connection: {0}", ex.ToString), Logger.msgPriority.High, EventLogEntryType.Error)
                     End Try
-                    myTrans.Commit()
                 End Using
             End If
 

@@ -125,6 +125,7 @@ Partial Public Class Auditor
                     oSend = oService.SubmitSendCust(m_StoreID, True, m_StoreKey, oSendCust)
 
                     If (oSend.sStatus = "FAIL") Then
+                        mylogger.LogMessage(String.Format("ERROR! HandleSendCust - WS: {0}", New Object() {oSend.sMessage}), Logger.msgPriority.High, EventLogEntryType.Error)
                     Else
                     End If
                 Catch ex As Exception
@@ -399,9 +400,9 @@ Partial Public Class Auditor
                                             End Using
 
                                             ' Example: receivable entries of 120 and 30, with 50
-                                            ' recorded in history, give 150 - 50 = 100. That 100
-                                            ' is written below as the new entry's amount and
-                                            ' balance and as the history adjustment.
+                                            ' recorded in history, give 150 - 50 = 100. The new
+                                            ' entry below adds no amount, and its history
+                                            ' adjustment of 100 brings the account to zero.
                                             oAZZeroBal = oAZArBal - OAZHistAmount
 
 
@@ -469,10 +470,10 @@ Partial Public Class Auditor
                                                     .AddWithValue("@CustomerID", drCC("ID"))
                                                     .AddWithValue("@Date", oHistDate)
                                                     .AddWithValue("@DueDate", oHistDate.ToShortDateString)
-                                                    .AddWithValue("@OriginalAmount", oAZZeroBal)
+                                                    .AddWithValue("@OriginalAmount", 0)
                                                     .AddWithValue("@TransactionNumber", 0)
                                                     .AddWithValue("@Type", 2)
-                                                    .AddWithValue("@Balance", oAZZeroBal)
+                                                    .AddWithValue("@Balance", 0)
                                                 End With
                                                 LOAZARId = CDbl(command.ExecuteScalar())
                                                 Acstr = String.Empty

@@ -140,6 +140,7 @@ Partial Public Class Auditor
                     ' processing then continues to the history move.
                     rsp = svc.SubmitSendCust(CInt(m_StoreID), True, m_StoreKey, cust)
                     If rsp.sStatus = "FAIL" Then
+                        mylogger.LogMessage(String.Format("ERROR! HandleSendCust - WS: {0}", rsp.sMessage), Logger.msgPriority.High, EventLogEntryType.Error)
                     Else
                     End If
                 Catch ex As Exception
@@ -388,12 +389,11 @@ Partial Public Class Auditor
                         command.ExecuteNonQuery()
                         sqltext = String.Empty
                     End Using
+                    sqlTrans.Commit()
                 Catch ex As Exception
                     sqlTrans.Rollback()
                     mylogger.LogMessage(String.Format("ERROR! ChangeAccountNbrNLtables UPDATE [NLTransaction] - in connection: {0}", ex.ToString), Logger.msgPriority.High, EventLogEntryType.Error)
                 End Try
-
-                sqlTrans.Commit()
             End Using
 
             'NLSSTxnArchive
@@ -424,12 +424,11 @@ Partial Public Class Auditor
                         command.ExecuteNonQuery()
                         sqltext = String.Empty
                     End Using
+                    sqlTrans.Commit()
                 Catch ex As Exception
                     sqlTrans.Rollback()
                     mylogger.LogMessage(String.Format("ERROR! ChangeAccountNbrNLtables UPDATE [NLSSTxnArchive] - in connection: {0}", ex.ToString), Logger.msgPriority.High, EventLogEntryType.Error)
                 End Try
-
-                sqlTrans.Commit()
             End Using
 
             'NLSSSigCap
@@ -457,12 +456,11 @@ Partial Public Class Auditor
                         command.ExecuteNonQuery()
                         sqltext = String.Empty
                     End Using
+                    sqlTrans.Commit()
                 Catch ex As Exception
                     sqlTrans.Rollback()
                     mylogger.LogMessage(String.Format("ERROR! ChangeAccountNbrNLtables UPDATE [NLSSSigCap] - in connection: {0}", ex.ToString), Logger.msgPriority.High, EventLogEntryType.Error)
                 End Try
-
-                sqlTrans.Commit()
             End Using
 
 
@@ -490,12 +488,11 @@ Partial Public Class Auditor
                         command.ExecuteNonQuery()
                         sqltext = String.Empty
                     End Using
+                    sqlTrans.Commit()
                 Catch ex As Exception
                     sqlTrans.Rollback()
                     mylogger.LogMessage(String.Format("ERROR! ChangeAccountNbrNLtables UPDATE [NLSSFeedback] - in connection: {0}", ex.ToString), Logger.msgPriority.High, EventLogEntryType.Error)
                 End Try
-
-                sqlTrans.Commit()
             End Using
 
             'NLSubAccount
@@ -524,12 +521,11 @@ Partial Public Class Auditor
                         command.ExecuteNonQuery()
                         sqltext = String.Empty
                     End Using
+                    sqlTrans.Commit()
                 Catch ex As Exception
                     sqlTrans.Rollback()
                     mylogger.LogMessage(String.Format("ERROR! ChangeAccountNbrNLtables UPDATE [NLSubAccount] - in connection: {0}", ex.ToString), Logger.msgPriority.High, EventLogEntryType.Error)
                 End Try
-
-                sqlTrans.Commit()
             End Using
 
         Catch ex As Exception
@@ -574,12 +570,11 @@ Partial Public Class Auditor
                         command.ExecuteNonQuery()
                         sqltext = String.Empty
                     End Using
+                    sqlTrans.Commit()
                 Catch ex As Exception
                     sqlTrans.Rollback()
                     mylogger.LogMessage(String.Format("ERROR! ChangeAccountNbrNLtables UPDATE [NLTransaction] - in connection: {0}", ex.ToString), Logger.msgPriority.High, EventLogEntryType.Error)
                 End Try
-
-                sqlTrans.Commit()
             End Using
 
         Catch ex As Exception

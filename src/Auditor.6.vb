@@ -143,12 +143,11 @@ Partial Public Class Auditor
                         SQLCmd2.Transaction = SQLTrans
                         SQLCmd2.CommandText = sqlQuery
 
-                        ' An unparseable date sets custDate to Nothing, which for DateTime is its
-                        ' default value, not a database null.
+                        ' An unparseable date becomes 1/1/1900, as on the SendCust path.
                         If IsDate(parser(11)) Then
                             custDate = CDate(parser(11))
                         Else
-                            custDate = Nothing
+                            custDate = CDate("1/1/1900")
                         End If
 
                         With SQLCmd2.Parameters
@@ -418,9 +417,9 @@ Partial Public Class Auditor
                                         Dim Note As String = "No longer dependent acct. Balances to zero."
 
 
-                                        ' A receivable row for the computed balance. Its
-                                        ' OriginalAmount and Balance are both that amount, which
-                                        ' may be zero or negative.
+                                        ' A receivable row that adds no amount. The history row
+                                        ' below takes the computed balance off it, which brings
+                                        ' the account to zero.
                                         SQLCmd3 = New SqlCommand()
 
                                         Try
@@ -447,10 +446,10 @@ Partial Public Class Auditor
                                                 ' as a string in the service's current culture
                                                 ' format.
                                                 .AddWithValue("@DueDate", LatestDate.ToShortDateString())
-                                                .AddWithValue("@OriginalAmount", balance)
+                                                .AddWithValue("@OriginalAmount", 0)
                                                 .AddWithValue("@TransactionNumber", 0)
                                                 .AddWithValue("@Type", 2)
-                                                .AddWithValue("@Balance", balance)
+                                                .AddWithValue("@Balance", 0)
                                             End With
 
                                             ' The new receivable's ID links the history row below

@@ -396,9 +396,9 @@ Partial Public Class Auditor
                     intStatus = 2
                 ElseIf Strings(1).ToUpper.StartsWith("CANCEL") Then
                     intStatus = 2
-                ElseIf Strings(2).ToUpper.StartsWith("ERROR") Then
+                ElseIf Strings.Length > 2 AndAlso Strings(2).ToUpper.StartsWith("ERROR") Then
                     intStatus = 2
-                ElseIf Strings(2).ToUpper.StartsWith("CANCEL") Then
+                ElseIf Strings.Length > 2 AndAlso Strings(2).ToUpper.StartsWith("CANCEL") Then
                     intStatus = 2
                 Else
                     intStatus = 3
@@ -623,7 +623,7 @@ Partial Public Class Auditor
             ' whatever an earlier lookup set.
             sqlStr = "SELECT ID FROM Department with (nolock) WHERE Upper(Name) = @Name"
             myCommand = New SqlCommand(sqlStr, conn)
-            myCommand.Parameters.AddWithValue("@Name", deptType)
+            myCommand.Parameters.AddWithValue("@Name", deptType.ToUpper())
             conn.Open()
             dr = myCommand.ExecuteReader()
             While dr.Read()

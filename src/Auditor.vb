@@ -200,6 +200,7 @@ Partial Public Class Auditor
             If Not mylogger Is Nothing Then
                 mylogger.LogMessage("ERROR in OnStart: " & ex.ToString, Logger.msgPriority.High, EventLogEntryType.Error)
             End If
+            Throw
         End Try
 
 
@@ -307,8 +308,10 @@ Partial Public Class Auditor
                 End If
                 BeginListen()
             End If
+            allDone.Set()
         Catch ex As Exception
             mylogger.LogMessage("ERROR! AcceptCallback: " & ex.ToString, Logger.msgPriority.High, EventLogEntryType.Error)
+            allDone.Set()
         End Try
     End Sub
 
@@ -333,10 +336,11 @@ Partial Public Class Auditor
                     mylogger.LogMessage("Socket Shutdown: PrepReceive", Logger.msgPriority.Medium, EventLogEntryType.Information)
                     System.Threading.Thread.Sleep(2000)
                 End If
-                BeginListen()
             End If
+            allDone.Set()
         Catch ex As Exception
             mylogger.LogMessage("ERROR! PrepReceive: " & ex.ToString, Logger.msgPriority.High, EventLogEntryType.Error)
+            allDone.Set()
         End Try
     End Sub
 
@@ -369,6 +373,8 @@ Partial Public Class Auditor
                     Dim audResp As String
                     audResp = CreateAudResp(commBuffer)
                     Send(handler, audResp)
+                Else
+                    handler.Close()
                 End If
                 HandleData(commBuffer)
             End If
@@ -387,10 +393,11 @@ Partial Public Class Auditor
                     mylogger.LogMessage("Socket Shutdown: Receive Callback", Logger.msgPriority.Medium, EventLogEntryType.Information)
                     System.Threading.Thread.Sleep(2000)
                 End If
-                BeginListen()
             End If
+            allDone.Set()
         Catch ex As Exception
             mylogger.LogMessage("ERROR! ReceiveCallback: " & ex.ToString, Logger.msgPriority.High, EventLogEntryType.Error)
+            allDone.Set()
         End Try
     End Sub
 
@@ -452,10 +459,10 @@ Partial Public Class Auditor
         Try
             Dim socket As Socket = CType(ar.AsyncState, Socket)
             socket.EndConnect(ar)
-            connectPMS.Set()
         Catch ex As Exception
             mylogger.LogMessage("SigCapConnectSS ERROR: {0}" & ex.ToString, Logger.msgPriority.High, EventLogEntryType.Error)
         End Try
+        connectPMS.Set()
     End Sub
 
     ''' <summary>
@@ -495,6 +502,7 @@ Partial Public Class Auditor
         Catch ex As Exception
             mylogger.LogMessage(String.Format("SendCallback ERROR: {0}", ex.ToString), Logger.msgPriority.High, EventLogEntryType.Information)
         End Try
+        sendDone.Set()
     End Sub
 
 #End Region

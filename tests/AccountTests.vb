@@ -117,3 +117,25 @@ Public Class AccountTests
     End Class
 
 End Class
+
+''' <summary>A history table that fails to update during a ChangeAccountNumber.</summary>
+Public Class ChangeAccountNumberHistoryTests
+
+    <Fact>
+    Public Sub AFailingHistoryTableRollsBackAloneAndTheOthersStillMove()
+        Using store As New ServiceHost(New Dictionary(Of String, String))
+            store.Execute("INSERT INTO Customer (AccountNumber, LastName) VALUES ('5401', 'Lee'); INSERT INTO NLTransaction (SubAcct) VALUES ('5401'); " &
+                          "INSERT INTO NLSSSigCap (CustAcct) VALUES ('5401'); INSERT INTO NLSSFeedback (Acct_nbr) VALUES ('5401'); " &
+                          "INSERT INTO NLSubAccount (MasterCustomer) VALUES ('5401'); DROP TABLE NLSSTxnArchive")
+
+            store.Handle(CustMessage("ChangeAccountNumber", 0, "5401", 21, "5501"))
+
+            Assert.Equal(1, CInt(store.Scalar("SELECT COUNT(*) FROM NLTransaction WHERE SubAcct = '5501'")))
+            Assert.Equal(1, CInt(store.Scalar("SELECT COUNT(*) FROM NLSSSigCap WHERE CustAcct = '5501'")))
+            Assert.Equal(1, CInt(store.Scalar("SELECT COUNT(*) FROM NLSSFeedback WHERE Acct_nbr = '5501'")))
+            Assert.Equal(1, CInt(store.Scalar("SELECT COUNT(*) FROM NLSubAccount WHERE MasterCustomer = '5501'")))
+            Assert.Contains(store.EventLog(), Function(e) e.Item2.StartsWith("ERROR! ChangeAccountNbrNLtables UPDATE [NLSSTxnArchive]"))
+        End Using
+    End Sub
+
+End Class

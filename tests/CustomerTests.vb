@@ -22,13 +22,15 @@ Public Class CustomerTests
         Assert.Equal(0, CInt(old("AccountTypeID")))
         Assert.Equal(0.0, CDbl(old("AccountBalance")))
         Dim receivable As DataRow = Assert.Single(store.Query("SELECT * FROM AccountReceivable WHERE CustomerID = " & CStr(old("ID")) & " AND Type = 2").Rows)
-        Assert.Equal(100.0, CDbl(receivable("OriginalAmount")))
-        Assert.Equal(100.0, CDbl(receivable("Balance")))
+        Assert.Equal(0.0, CDbl(receivable("OriginalAmount")))
+        Assert.Equal(0.0, CDbl(receivable("Balance")))
         Dim history As DataRow = Assert.Single(store.Query("SELECT * FROM AccountReceivableHistory WHERE AccountReceivableID = " & CStr(receivable("ID"))).Rows)
         Assert.Equal(100.0, CDbl(history("Amount")))
         Assert.Equal(historyType, CInt(history("HistoryType")))
         Assert.Equal(11, CInt(history("ReasonCodeID")))
         Assert.Equal("No longer dependent acct. Balances to zero.", history("Comment"))
+        Assert.Equal(0.0, CDbl(store.Scalar("SELECT (SELECT SUM(OriginalAmount) FROM AccountReceivable WHERE CustomerID = " & CStr(old("ID")) & ") - " &
+            "(SELECT SUM(Amount) FROM AccountReceivableHistory WHERE AccountReceivableID IN (SELECT ID FROM AccountReceivable WHERE CustomerID = " & CStr(old("ID")) & "))")))
     End Sub
 
     <Collection("RNA store")>
@@ -98,6 +100,9 @@ Public Class CustomerTests
             Assert.Equal(1, CInt(master("AccountTypeID")))
             Assert.Equal("3400", master("CustomText5"))
             AssertDependents(store, "CustomText5", "3401", {"3402", "3403"}, "3404", 0)
+
+            store.Handle(CustMessage("UpdateAR", 0, "3405", 11, " "))
+            Assert.Equal(#1/1/1900#, CDate(store.Scalar("SELECT CustomDate1 FROM Customer WHERE AccountNumber = '3405'")))
         End Sub
     End Class
 

@@ -40,12 +40,14 @@ Public Class SignatureTests
         store.Handle("RequestSig_R|TXN2|ERROR|ERROR|")
         store.Handle("RequestSig_R|TXN3|CANCELLED|CANCEL|")
         store.Handle("RequestSig_R|TXN4|WAITING|0|")
+        store.Handle("RequestSig_R|TXN5|WAITING|")
 
         Assert.Equal(2, StatusOf("TXN2"))
         Assert.Equal(1, CInt(store.Scalar("SELECT COUNT(*) FROM NLSSSigCap WHERE TxnRefNumber = 'TXN2'")))
         Assert.Equal(1, CInt(store.Scalar("SELECT COUNT(*) FROM NLSignature WHERE ReferenceID = 'TXN2'")))
         Assert.Equal(2, StatusOf("TXN3"))
         Assert.Equal(3, StatusOf("TXN4"))
+        Assert.Equal(3, StatusOf("TXN5"))
     End Sub
 
     <Fact>
