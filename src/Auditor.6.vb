@@ -467,7 +467,7 @@ Partial Public Class Auditor
                                         ' Insert into AccountReceivableHistory
                                         mylogger.LogMessage(String.Format("HandleUpdateAR: Insert ACCOUNTRECEIVABLEHISTORY", New Object() {}), Logger.msgPriority.Low, EventLogEntryType.Information)
 
-                                        ' A history row for the same amount on the new receivable,
+                                        ' A history row for the computed balance on the new receivable,
                                         ' carrying the fixed note.
                                         Dim SQLCmd6 As SqlCommand = New SqlCommand()
 
