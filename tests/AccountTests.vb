@@ -7,7 +7,7 @@ Public Class AccountTests
                            "WHERE r.CustomerID = (SELECT ID FROM Customer WHERE AccountNumber = '" & account & "') ORDER BY r.ID")
     End Function
 
-    Private Shared Sub AddHistory(ByVal store As ServiceHost, ByVal account As String)
+    Friend Shared Sub AddHistory(ByVal store As ServiceHost, ByVal account As String)
         store.Execute(String.Format("INSERT INTO NLTransaction (SubAcct, Account) VALUES ('{0}', '{0}'); " &
             "INSERT INTO NLSSTxnArchive (txn_text) VALUES ('A|{0}|B'); INSERT INTO NLSSTxnArchive (txn_text) VALUES ('A|{0}9|B'); " &
             "INSERT INTO NLSSSigCap (TxnRefNumber, CustAcct) VALUES ('T{0}', '{0}'); INSERT INTO NLSSFeedback (Acct_nbr) VALUES ('{0}'); " &
@@ -124,9 +124,9 @@ Public Class ChangeAccountNumberHistoryTests
     <Fact>
     Public Sub AFailingHistoryTableRollsBackAloneAndTheOthersStillMove()
         Using store As New ServiceHost(New Dictionary(Of String, String))
-            store.Execute("INSERT INTO Customer (AccountNumber, LastName) VALUES ('5401', 'Lee'); INSERT INTO NLTransaction (SubAcct) VALUES ('5401'); " &
-                          "INSERT INTO NLSSSigCap (CustAcct) VALUES ('5401'); INSERT INTO NLSSFeedback (Acct_nbr) VALUES ('5401'); " &
-                          "INSERT INTO NLSubAccount (MasterCustomer) VALUES ('5401'); DROP TABLE NLSSTxnArchive")
+            store.Execute("INSERT INTO Customer (AccountNumber, LastName) VALUES ('5401', 'Lee')")
+            AccountTests.AddHistory(store, "5401")
+            store.Execute("DROP TABLE NLSSTxnArchive")
 
             store.Handle(CustMessage("ChangeAccountNumber", 0, "5401", 21, "5501"))
 
