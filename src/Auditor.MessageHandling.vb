@@ -347,7 +347,7 @@ Partial Public Class Auditor
 
     Private Sub HandleSigRequest()
         Dim sqlStr As String
-        Dim Strings() As String
+        Dim fields() As String
         Dim strCapture As String
         Dim imageCapture As Byte()
         Dim intStatus As Integer
@@ -366,20 +366,20 @@ Partial Public Class Auditor
             ' marker and the character just before it. With no marker, InStr is 0, Left(-2)
             ' throws, and the outer Catch drops the message.
             commBuffer = Microsoft.VisualBasic.Left(commBuffer, InStr(commBuffer, EOFMarker) - 2)
-            Strings = Split(Replace(commBuffer, "||", "| |"), "|")
+            fields = Split(Replace(commBuffer, "||", "| |"), "|")
 
             mylogger.LogMessage(String.Format("HandleSigRequest"), Logger.msgPriority.Medium, EventLogEntryType.Information)
 
             ' Get signature image if it exist
-            If Strings.Length > 2 Then
-                ' Strings(0) comes from the message, and Path.Combine returns it unchanged when it
+            If fields.Length > 2 Then
+                ' fields(0) comes from the message, and Path.Combine returns it unchanged when it
                 ' is rooted. The result is checked against m_SigPath before it goes to
                 ' CoordToImage.
-                imagePath = Path.Combine(m_SigPath, Strings(0)) & ".jpg"
+                imagePath = Path.Combine(m_SigPath, fields(0)) & ".jpg"
                 If IsInsideFolder(m_SigPath, imagePath) Then
-                    imageCapture = CoordToImage(Strings(2), imagePath, 318, 55)
+                    imageCapture = CoordToImage(fields(2), imagePath, 318, 55)
                 Else
-                    mylogger.LogMessage(String.Format("HandleSigRequest: signature path is outside the signature folder: {0}", Strings(0)), Logger.msgPriority.Medium, EventLogEntryType.Warning)
+                    mylogger.LogMessage(String.Format("HandleSigRequest: signature path is outside the signature folder: {0}", fields(0)), Logger.msgPriority.Medium, EventLogEntryType.Warning)
                 End If
             End If
 
@@ -390,18 +390,18 @@ Partial Public Class Auditor
                 conn.Open()
 
                 'get the status
-                If Strings(1).ToUpper.StartsWith("SUCCESS") Then
-                    intStatus = 1
-                ElseIf Strings(1).ToUpper.StartsWith("ERROR") Then
-                    intStatus = 2
-                ElseIf Strings(1).ToUpper.StartsWith("CANCEL") Then
-                    intStatus = 2
-                ElseIf Strings.Length > 2 AndAlso Strings(2).ToUpper.StartsWith("ERROR") Then
-                    intStatus = 2
-                ElseIf Strings.Length > 2 AndAlso Strings(2).ToUpper.StartsWith("CANCEL") Then
-                    intStatus = 2
+                If fields(1).ToUpper.StartsWith("SUCCESS") Then
+                    intStatus = SigSuccess
+                ElseIf fields(1).ToUpper.StartsWith("ERROR") Then
+                    intStatus = SigError
+                ElseIf fields(1).ToUpper.StartsWith("CANCEL") Then
+                    intStatus = SigError
+                ElseIf fields.Length > 2 AndAlso fields(2).ToUpper.StartsWith("ERROR") Then
+                    intStatus = SigError
+                ElseIf fields.Length > 2 AndAlso fields(2).ToUpper.StartsWith("CANCEL") Then
+                    intStatus = SigError
                 Else
-                    intStatus = 3
+                    intStatus = SigInProgress
                 End If
 
                 trans = conn.BeginTransaction
@@ -418,7 +418,7 @@ Partial Public Class Auditor
 
                             .Parameters.AddWithValue("@Status", intStatus)
                             .Parameters.AddWithValue("@Update", DateTime.Now)
-                            .Parameters.AddWithValue("@TxnRefNumber", Strings(0))
+                            .Parameters.AddWithValue("@TxnRefNumber", fields(0))
 
                             iUpdate1 = .ExecuteNonQuery()
                             sqlStr = String.Empty
@@ -437,7 +437,7 @@ Partial Public Class Auditor
                                 .Connection = conn
                                 .Transaction = trans
 
-                                .Parameters.AddWithValue("@TxnRefNumber", Strings(0))
+                                .Parameters.AddWithValue("@TxnRefNumber", fields(0))
                                 .Parameters.AddWithValue("@Status", intStatus)
                                 .Parameters.AddWithValue("@Update", DateTime.Now)
 
@@ -449,7 +449,7 @@ Partial Public Class Auditor
                     ' The signature row is written only for a success status with a built image.
                     ' imageCapture stays Nothing when there was no field 2 or the path check
                     ' failed.
-                    If (Strings.Length > 2) And (intStatus = SigSuccess) Then
+                    If (fields.Length > 2) And (intStatus = SigSuccess) Then
                         If Not (imageCapture Is Nothing) Then
                             mylogger.LogMessage("HandleSigRequest: INSERT NLSignature record", Logger.msgPriority.Low, EventLogEntryType.Information)
                             Using oComm3 As SqlCommand = New SqlCommand
@@ -460,9 +460,9 @@ Partial Public Class Auditor
                                     .Connection = conn
                                     .Transaction = trans
 
-                                    .Parameters.AddWithValue("@refID", Strings(0))
+                                    .Parameters.AddWithValue("@refID", fields(0))
                                     .Parameters.AddWithValue("@desc", "SS Signature")
-                                    .Parameters.AddWithValue("@sig", Strings(2))
+                                    .Parameters.AddWithValue("@sig", fields(2))
                                     .Parameters.AddWithValue("@image", imageCapture)
 
                                     iUpdate2 = .ExecuteNonQuery()
