@@ -21,7 +21,6 @@ Partial Public Class Auditor
         ' number and element 21 is the new one. Any failure here is logged and swallowed, and
         ' nothing is returned to the caller. ErrMsg carries the outcome text for the
         ' duplicate-number cases.
-        Dim commString As String
         Dim Elements() As String
         Dim AccountType As String
         Dim AccountCount As Integer
@@ -367,11 +366,6 @@ Partial Public Class Auditor
                 ConnObj.Open()
                 sqlTrans = ConnObj.BeginTransaction
                 Try
-                    Using command As New SqlCommand()
-                        command.Connection = ConnObj
-                        command.Transaction = sqlTrans
-                    End Using
-
                     sqltext = "UPDATE [NLTransaction] SET "
                     sqltext &= "[SubAcct] = @NewAccount, "
                     ' Every moved transaction also has Account overwritten with the master account
@@ -402,11 +396,6 @@ Partial Public Class Auditor
                 ConnObj.Open()
                 sqlTrans = ConnObj.BeginTransaction
                 Try
-                    Using command As New SqlCommand()
-                        command.Connection = ConnObj
-                        command.Transaction = sqlTrans
-                    End Using
-
                     sqltext = "UPDATE [NLSSTxnArchive] SET "
                     ' Matching is wrapped in pipes so that only a whole field is replaced. For
                     ' example, with old 12 and new 34, "A|12|B" becomes "A|34|B", while "A|123|B"
@@ -437,11 +426,6 @@ Partial Public Class Auditor
                 ConnObj.Open()
                 sqlTrans = ConnObj.BeginTransaction
                 Try
-                    Using command As New SqlCommand()
-                        command.Connection = ConnObj
-                        command.Transaction = sqlTrans
-                    End Using
-
                     sqltext = "UPDATE [NLSSSigCap] SET "
                     ' Signature captures follow the customer to the new number.
                     sqltext &= "[CustAcct] = @NewAccount "
@@ -470,11 +454,6 @@ Partial Public Class Auditor
                 ConnObj.Open()
                 sqlTrans = ConnObj.BeginTransaction
                 Try
-                    Using command As New SqlCommand()
-                        command.Connection = ConnObj
-                        command.Transaction = sqlTrans
-                    End Using
-
                     sqltext = "UPDATE [NLSSFeedback] SET "
                     sqltext &= "[Acct_nbr] = @NewAccount "
                     sqltext &= "WHERE [Acct_nbr] = @OldAccount "
@@ -501,11 +480,6 @@ Partial Public Class Auditor
                 ConnObj.Open()
                 sqlTrans = ConnObj.BeginTransaction
                 Try
-                    Using command As New SqlCommand()
-                        command.Connection = ConnObj
-                        command.Transaction = sqlTrans
-                    End Using
-
                     sqltext = "UPDATE [NLSubAccount] SET "
                     ' Sub-accounts that named the old number as their master now point at the new
                     ' number.
@@ -548,11 +522,6 @@ Partial Public Class Auditor
                 ConnObj.Open()
                 sqlTrans = ConnObj.BeginTransaction
                 Try
-                    Using command As New SqlCommand()
-                        command.Connection = ConnObj
-                        command.Transaction = sqlTrans
-                    End Using
-
                     sqltext = "UPDATE [Customer] SET "
                     sqltext &= "[LastName] = 'Disabled_' + LastName, "
                     sqltext &= "[AccountTypeID] = 0, "

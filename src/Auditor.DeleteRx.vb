@@ -26,7 +26,6 @@ Partial Public Class Auditor
             ' For "xxDeleteRx|A|B" (length 14, tag at 3) this keeps 14-3-8 = 3 characters, "A|B".
             commBuffer = Right(commBuffer, Len(commBuffer) - InStr(commBuffer, "DeleteRx") - 8)
 
-            Dim iStartOfStopWords As String = InStr(commBuffer, EOFMarker)
             ' Cuts the marker and the one character before it. For "A|B|" followed by the marker
             ' at position 5, Left keeps 3 characters, "A|B". If the marker is missing, the length
             ' is negative, Left throws, and the outer handler logs it.

@@ -19,25 +19,18 @@ Partial Public Class Auditor
     Private Sub HandleUpdateAccount()
 
         Dim tempStrings() As String
-        Dim arrAccounts() As String
         Dim retVal As Double
         Dim subAmount As Double
-        Dim totalAmount As Double
         Dim txnDate As Date
-        Dim dueDate As Date
         Dim StoreID As Double
         Dim CashierID As Double
-        Dim ID As Double
         Dim batchNumber As Double
         Dim customerID As Double
         Dim arID As Double
         Dim creditLimit As Double
-        Dim remainingAmount As Double
         Dim payDesc As String
         Dim SubAccounts As Boolean = False
         Dim nTransType As Double = 0
-        Dim sMasterAccount As String
-        Dim sSubAccounts() As String
 
         Try
             ' Splits at the EOF marker. The text after the first marker is read only when a
@@ -188,8 +181,7 @@ Partial Public Class Auditor
                             sqlComm.Connection = conn
                             sqlComm.Transaction = trans
 
-                            Dim answer = New Object
-                            answer = sqlComm.ExecuteScalar()
+                            Dim answer As Object = sqlComm.ExecuteScalar()
                             If Not IsDBNull(answer) Then
                                 batchNumber = answer
                             Else
@@ -348,19 +340,16 @@ Partial Public Class Auditor
     Private Sub HandleSigRequest()
         Dim sqlStr As String
         Dim fields() As String
-        Dim strCapture As String
         Dim imageCapture As Byte()
         Dim intStatus As Integer
         Dim imagePath As String
         Const SigSuccess = 1
         Const SigError = 2
         Const SigInProgress = 3
-        Dim oEOFPos As String
 
         Try
             'Get the message sent (strip out extra info)
             commBuffer = Microsoft.VisualBasic.Right(commBuffer, Len(commBuffer) - InStr(commBuffer, "RequestSig_R") - 12)
-            oEOFPos = InStr(commBuffer, EOFMarker)
 
             ' Keeps everything up to two characters before the EOF marker, which removes the
             ' marker and the character just before it. With no marker, InStr is 0, Left(-2)

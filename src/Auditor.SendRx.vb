@@ -19,7 +19,6 @@ Partial Public Class Auditor
         Dim sCheckDigit As String
         Dim sNDC As String
         Dim msg() As String
-        Dim pos As String
         Dim SQLTransaction As SqlClient.SqlTransaction
 
         Try
@@ -28,7 +27,6 @@ Partial Public Class Auditor
             ' it. With "SendRx" at position 1 of a 30-character buffer, Len - 1 - 6 keeps the last
             ' 23 characters.
             commBuffer = Strings.Right(commBuffer, Len(commBuffer) - InStr(commBuffer, "SendRx") - 6)
-            pos = InStr(commBuffer, EOFMarker)
             ' Keeps only the text before the end marker, minus the one character just before it.
             ' With the marker at position 25, the first 23 characters are kept. If the marker is
             ' absent, InStr returns 0, so Strings.Left gets -2 and throws ArgumentException. The

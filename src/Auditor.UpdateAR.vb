@@ -405,9 +405,7 @@ Partial Public Class Auditor
 
                                         mylogger.LogMessage(String.Format("HandleUpdateAR: Insert ACCOUNTRECEIVABLE", New Object() {}), Logger.msgPriority.Low, EventLogEntryType.Information)
                                         Dim historyType As Integer = 0
-                                        Dim batchType As Integer = 0
                                         Dim LatestARID As Double = 0
-                                        Dim CheckNumber As Double = 0
                                         Dim LatestBatchNumber As Double = 0
                                         Dim LatestCashierID As Integer = -99
                                         Dim LatestDate As DateTime

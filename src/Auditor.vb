@@ -231,7 +231,6 @@ Partial Public Class Auditor
     Private Sub Init_SS_Listener(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bgSSListen.DoWork
 
         Try
-            Dim worker As BackgroundWorker = CType(sender, BackgroundWorker)
             BeginListen()
 
         Catch ex As Exception
