@@ -74,13 +74,13 @@ Partial Public Class Auditor
                         .blnChargeAccount = YNtobln(Elements(10))
                         .blnChargeAccountSpecified = True
                         'element 16 EZCap Y/N/null    
-                        .blnEZCap = YNtobln((Elements(16)))
+                        .blnEZCap = YNtobln(Elements(16))
                         .blnEZCapSpecified = True
                         'element 15 HIPAA Y/N/null
-                        .blnHIPAA = YNtobln((Elements(15)))
+                        .blnHIPAA = YNtobln(Elements(15))
                         .blnHIPAASpecified = True
                         'element 18 tax exempt  Y/N/null
-                        .blnTaxExempt = YNtobln((Elements(18)))
+                        .blnTaxExempt = YNtobln(Elements(18))
                         .blnTaxExemptSpecified = True
                         'element 11 DOB
                         If IsDate(Elements(11)) Then

@@ -93,7 +93,7 @@ Partial Public Class Auditor
             If posSystem = "CashierLive" Then
                 ' ServicePointManager is process-wide. This setting also applies to every later
                 ' HTTPS call the service makes.
-                System.Net.ServicePointManager.SecurityProtocol = (SecurityProtocolType.Tls12)
+                System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
                 Dim w As New AuditorWS.Auditor
                 w.Url = m_WebServiceURL
 

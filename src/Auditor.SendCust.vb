@@ -52,7 +52,7 @@ Partial Public Class Auditor
                 isMaster = UCase(sbuffer(19))
             End If
 
-            mylogger.LogMessage(String.Format("HandleSendCust", New Object() {}), Logger.msgPriority.Medium, EventLogEntryType.Information)
+            mylogger.LogMessage(String.Format("HandleSendCust"), Logger.msgPriority.Medium, EventLogEntryType.Information)
 
 #End Region
 
@@ -67,7 +67,7 @@ Partial Public Class Auditor
                 Dim oSendCust As New AuditorNET.AuditorWS.SendCust
                 Dim oSend As New AuditorNET.AuditorWS.SendCust_Response
 
-                mylogger.LogMessage(String.Format("SendCust to CashierLive URL: {0}", New Object() {oService.Url}), Logger.msgPriority.Medium, EventLogEntryType.Information)
+                mylogger.LogMessage(String.Format("SendCust to CashierLive URL: {0}", oService.Url), Logger.msgPriority.Medium, EventLogEntryType.Information)
                 Try
                     With oSendCust
                         .blnAccountActive = YNtobln(sbuffer(19))
@@ -125,13 +125,13 @@ Partial Public Class Auditor
                     oSend = oService.SubmitSendCust(m_StoreID, True, m_StoreKey, oSendCust)
 
                     If (oSend.sStatus = "FAIL") Then
-                        mylogger.LogMessage(String.Format("ERROR! HandleSendCust - WS: {0}", New Object() {oSend.sMessage}), Logger.msgPriority.High, EventLogEntryType.Error)
+                        mylogger.LogMessage(String.Format("ERROR! HandleSendCust - WS: {0}", oSend.sMessage), Logger.msgPriority.High, EventLogEntryType.Error)
                     Else
                     End If
                 Catch ex As Exception
                     ' A failed submit is logged and dropped. Nothing is retried, and this path
                     ' never writes to the database.
-                    mylogger.LogMessage(String.Format("ERROR! HandleSendCust - WS: {0}", New Object() {ex.ToString}), Logger.msgPriority.High, EventLogEntryType.Error)
+                    mylogger.LogMessage(String.Format("ERROR! HandleSendCust - WS: {0}", ex.ToString), Logger.msgPriority.High, EventLogEntryType.Error)
                 End Try
 
 #End Region
@@ -148,7 +148,7 @@ Partial Public Class Auditor
 
 #Region "INSERT/UPDATE Customer section"
 
-                        mylogger.LogMessage(String.Format("HandleSendCust: Insert/Update CUSTOMER", New Object() {}), Logger.msgPriority.Low, EventLogEntryType.Information)
+                        mylogger.LogMessage(String.Format("HandleSendCust: Insert/Update CUSTOMER"), Logger.msgPriority.Low, EventLogEntryType.Information)
                         Dim count As Integer
                         Dim sSQL As String
                         Using command As New SqlCommand()
@@ -285,7 +285,7 @@ Partial Public Class Auditor
                             ' Trimming then leaves an empty account number.
                             If sbuffer(20).Length > 0 Then
                                 Dim slaves() As String
-                                slaves = Split(CType(sbuffer(20), String), ",")   'slaveAcct
+                                slaves = Split(sbuffer(20), ",")   'slaveAcct
                                 Dim slavecnt As Integer
                                 ' Each listed dependent gets the master's credit limit and balance
                                 ' and is linked to the master's account number. A listed number
@@ -436,7 +436,7 @@ Partial Public Class Auditor
                                                 command.ExecuteNonQuery()
                                             End Using
 
-                                            mylogger.LogMessage(String.Format("HandleUpdateAR: Insert ACCOUNTRECEIVABLE", New Object() {}), Logger.msgPriority.Low, EventLogEntryType.Information)
+                                            mylogger.LogMessage(String.Format("HandleUpdateAR: Insert ACCOUNTRECEIVABLE"), Logger.msgPriority.Low, EventLogEntryType.Information)
 
                                             Dim OAZDiscount As Double = 0
                                             Dim OAZTaxCharged As Double = 0
@@ -481,7 +481,7 @@ Partial Public Class Auditor
                                             End Using
 
 
-                                            mylogger.LogMessage(String.Format("HandleUpdateAR: Insert ACCOUNTRECEIVABLEHISTORY", New Object() {}), Logger.msgPriority.Low, EventLogEntryType.Information)
+                                            mylogger.LogMessage(String.Format("HandleUpdateAR: Insert ACCOUNTRECEIVABLEHISTORY"), Logger.msgPriority.Low, EventLogEntryType.Information)
 
                                             Using command As New SqlCommand()
                                                 Acstr = "INSERT INTO [AccountReceivableHistory] ([StoreID], [AccountReceivableID], [BatchNumber], [Amount], [PaymentID], [Comment], "
@@ -524,7 +524,7 @@ Partial Public Class Auditor
                         ' dropped, the log line below is skipped. The outer handler then logs the
                         ' rollback error instead.
                         tran.Rollback()
-                        mylogger.LogMessage(String.Format("ERROR! HandleSendCust - in connection: {0}", New Object() {ex.ToString}), Logger.msgPriority.High, EventLogEntryType.Error)
+                        mylogger.LogMessage(String.Format("ERROR! HandleSendCust - in connection: {0}", ex.ToString), Logger.msgPriority.High, EventLogEntryType.Error)
                     End Try
 
                 End Using
@@ -532,7 +532,7 @@ Partial Public Class Auditor
             End If
         Catch ex As Exception
             ' Also catches parsing and web-path setup errors; nothing is rethrown.
-            mylogger.LogMessage(String.Format("ERROR! HandleSendCust: {0}", New Object() {ex.ToString}), Logger.msgPriority.High, EventLogEntryType.Error)
+            mylogger.LogMessage(String.Format("ERROR! HandleSendCust: {0}", ex.ToString), Logger.msgPriority.High, EventLogEntryType.Error)
         End Try
     End Sub
 

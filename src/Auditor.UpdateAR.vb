@@ -47,7 +47,7 @@ Partial Public Class Auditor
             ' Only "Y", in any case, makes the account type 1 below.
             motel = UCase(parser(10))
 
-            mylogger.LogMessage(String.Format("HandleUpdateAR", New Object() {}), Logger.msgPriority.Medium, EventLogEntryType.Information)
+            mylogger.LogMessage(String.Format("HandleUpdateAR"), Logger.msgPriority.Medium, EventLogEntryType.Information)
 
             Dim objConnection As New SqlConnection(connString)
 
@@ -62,7 +62,7 @@ Partial Public Class Auditor
                 Try
 
                     'Insert or Update CUSTOMER
-                    mylogger.LogMessage(String.Format("HandleUpdateAR: Insert/Update CUSTOMER", New Object() {}), Logger.msgPriority.Low, EventLogEntryType.Information)
+                    mylogger.LogMessage(String.Format("HandleUpdateAR: Insert/Update CUSTOMER"), Logger.msgPriority.Low, EventLogEntryType.Information)
                     ' Check if entry exists in the Customer Table
                     SQLCmd1 = New SqlCommand()
 
@@ -82,7 +82,7 @@ Partial Public Class Auditor
                         sqlQuery = String.Empty
                     Finally
                         If Not SQLCmd1 Is Nothing Then
-                            CType(SQLCmd1, IDisposable).Dispose()
+                            SQLCmd1.Dispose()
                         End If
                     End Try
 
@@ -192,7 +192,7 @@ Partial Public Class Auditor
 
                     Finally
                         If Not SQLCmd2 Is Nothing Then
-                            CType(SQLCmd2, IDisposable).Dispose()
+                            SQLCmd2.Dispose()
                         End If
                     End Try
 
@@ -250,7 +250,7 @@ Partial Public Class Auditor
 
                                 Finally
                                     If Not SQLCmd2 Is Nothing Then
-                                        CType(SQLCmd2, IDisposable).Dispose()
+                                        SQLCmd2.Dispose()
                                     End If
                                 End Try
                             Next
@@ -305,7 +305,7 @@ Partial Public Class Auditor
 
                             Finally
                                 If Not SQLCmd5 Is Nothing Then
-                                    CType(SQLCmd5, IDisposable).Dispose()
+                                    SQLCmd5.Dispose()
                                 End If
                             End Try
 
@@ -334,7 +334,7 @@ Partial Public Class Auditor
                                             sqlQuery = String.Empty
                                         Finally
                                             If Not SQLCmd1 Is Nothing Then
-                                                CType(SQLCmd1, IDisposable).Dispose()
+                                                SQLCmd1.Dispose()
                                             End If
                                         End Try
 
@@ -354,7 +354,7 @@ Partial Public Class Auditor
                                             sqlQuery = String.Empty
                                         Finally
                                             If Not SQLCmd2 Is Nothing Then
-                                                CType(SQLCmd2, IDisposable).Dispose()
+                                                SQLCmd2.Dispose()
                                             End If
                                         End Try
 
@@ -399,11 +399,11 @@ Partial Public Class Auditor
                                             SQLCmd4.ExecuteNonQuery()
                                         Finally
                                             If Not SQLCmd4 Is Nothing Then
-                                                CType(SQLCmd4, IDisposable).Dispose()
+                                                SQLCmd4.Dispose()
                                             End If
                                         End Try
 
-                                        mylogger.LogMessage(String.Format("HandleUpdateAR: Insert ACCOUNTRECEIVABLE", New Object() {}), Logger.msgPriority.Low, EventLogEntryType.Information)
+                                        mylogger.LogMessage(String.Format("HandleUpdateAR: Insert ACCOUNTRECEIVABLE"), Logger.msgPriority.Low, EventLogEntryType.Information)
                                         Dim historyType As Integer = 0
                                         Dim LatestARID As Double = 0
                                         Dim LatestBatchNumber As Double = 0
@@ -458,12 +458,12 @@ Partial Public Class Auditor
                                             sqlUPQuery = String.Empty
                                         Finally
                                             If Not SQLCmd3 Is Nothing Then
-                                                CType(SQLCmd3, IDisposable).Dispose()
+                                                SQLCmd3.Dispose()
                                             End If
                                         End Try
 
                                         ' Insert into AccountReceivableHistory
-                                        mylogger.LogMessage(String.Format("HandleUpdateAR: Insert ACCOUNTRECEIVABLEHISTORY", New Object() {}), Logger.msgPriority.Low, EventLogEntryType.Information)
+                                        mylogger.LogMessage(String.Format("HandleUpdateAR: Insert ACCOUNTRECEIVABLEHISTORY"), Logger.msgPriority.Low, EventLogEntryType.Information)
 
                                         ' A history row for the computed balance on the new receivable,
                                         ' carrying the fixed note.
@@ -500,7 +500,7 @@ Partial Public Class Auditor
                                             sqlQuery = String.Empty
                                         Finally
                                             If Not SQLCmd6 Is Nothing Then
-                                                CType(SQLCmd6, IDisposable).Dispose()
+                                                SQLCmd6.Dispose()
                                             End If
                                         End Try
                                     Next
@@ -522,7 +522,7 @@ Partial Public Class Auditor
             Finally
                 If Not objConnection Is Nothing Then
                     ' The connection is disposed even when Open or the transaction fails.
-                    CType(objConnection, IDisposable).Dispose()
+                    objConnection.Dispose()
                 End If
             End Try
 
