@@ -19,7 +19,7 @@ Partial Public Class Auditor
     Private Sub HandleUpdateAccount()
 
         Dim tempStrings() As String
-        Dim retVal As Double
+        Dim amount As Double
         Dim subAmount As Double
         Dim txnDate As Date
         Dim StoreID As Double
@@ -67,13 +67,13 @@ Partial Public Class Auditor
                 nTransType = 5
             End If
 
-            ' "12.50+3.00" gives retVal 12.5 and subAmount 3. Non-numeric text throws
+            ' "12.50+3.00" gives amount 12.5 and subAmount 3. Non-numeric text throws
             ' InvalidCastException, so nothing is written or sent.
             If InStr(tempStrings(2), "+") <> 0 Then
-                retVal = Microsoft.VisualBasic.Left(tempStrings(2), InStr(tempStrings(2), "+") - 1)
+                amount = Microsoft.VisualBasic.Left(tempStrings(2), InStr(tempStrings(2), "+") - 1)
                 subAmount = Microsoft.VisualBasic.Right(tempStrings(2), Len(tempStrings(2)) - InStr(tempStrings(2), "+"))
             Else
-                retVal = tempStrings(2)
+                amount = tempStrings(2)
                 subAmount = 0
             End If
 
@@ -94,14 +94,14 @@ Partial Public Class Auditor
                 ' ServicePointManager is process-wide. This setting also applies to every later
                 ' HTTPS call the service makes.
                 System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-                Dim w As New AuditorWS.Auditor
-                w.Url = m_WebServiceURL
+                Dim svc As New AuditorWS.Auditor
+                svc.Url = m_WebServiceURL
 
-                Dim ws As New SendCharge
-                Dim wr As New SendCharge_Response
+                Dim charge As New SendCharge
+                Dim rsp As New SendCharge_Response
 
                 Try
-                    With ws
+                    With charge
                         .dPayDate = txnDate
                         .dPayDateSpecified = True
                         Select Case nTransType
@@ -125,7 +125,7 @@ Partial Public Class Auditor
 
                     ' CInt throws if m_StoreID is not numeric. A failure here is only logged, and
                     ' the message is not resent, because HandleData clears commBuffer afterwards.
-                    wr = w.SubmitSendCharge(CInt(m_StoreID), True, m_StoreKey, ws)
+                    rsp = svc.SubmitSendCharge(CInt(m_StoreID), True, m_StoreKey, charge)
                 Catch ex As Exception
                     mylogger.LogMessage(String.Format("ERROR! HandleSendCharge - WS: {0}", ex.ToString()), Logger.msgPriority.High, EventLogEntryType.Error)
                 End Try
@@ -207,7 +207,7 @@ Partial Public Class Auditor
                             AccountNumbers(0) = tempStrings(0)
                         End If
 
-                        ' Every listed account gets the same retVal, the part before "+". For
+                        ' Every listed account gets the same amount, the part before "+". For
                         ' "20+5" with sub-accounts "A1,A2", two rows of 20 each are written. Any
                         ' failure rolls all of them back together.
                         For i As Integer = 0 To AccountNumbers.Length - 1
@@ -266,12 +266,12 @@ Partial Public Class Auditor
                                         ' Passed as a date-only string, so the due date has no
                                         ' time part.
                                         .AddWithValue("@DueDate", txnDate.ToShortDateString)
-                                        .AddWithValue("@OriginalAmount", retVal)
+                                        .AddWithValue("@OriginalAmount", amount)
                                         .AddWithValue("@TransactionNumber", 0)
                                         ' The SQL path writes type 2 for charges, payments and
                                         ' credits alike. nTransType only reaches the web service.
                                         .AddWithValue("@Type", 2)           ' PAYMENT - Deduct from AR
-                                        .AddWithValue("@Balance", retVal)
+                                        .AddWithValue("@Balance", amount)
                                     End With
 
                                     arID = sqlComm.ExecuteScalar
@@ -296,7 +296,7 @@ Partial Public Class Auditor
                                         .AddWithValue("@StoreID", StoreID)
                                         .AddWithValue("@AccountReceivableID", arID)
                                         .AddWithValue("@BatchNumber", batchNumber)
-                                        .AddWithValue("@Amount", retVal)
+                                        .AddWithValue("@Amount", amount)
                                         .AddWithValue("@PaymentID", 0)
                                         .AddWithValue("@Comment", payDesc)
                                         .AddWithValue("@CashierID", CashierID)

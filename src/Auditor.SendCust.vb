@@ -368,10 +368,10 @@ Partial Public Class Auditor
                                 sSQL = String.Empty
 
                                 Dim Acstr As String = String.Empty
-                                Dim AZhistInsertText As String = String.Empty
-                                Dim oAZZeroBal As Double = 0
-                                Dim oAZArBal As Double = 0
-                                Dim OAZHistAmount As Double = 0
+                                Dim identityQuery As String = String.Empty
+                                Dim balance As Double = 0
+                                Dim receivableTotal As Double = 0
+                                Dim historyTotal As Double = 0
                                 If Not dsCC Is Nothing Then
                                     If Not dsCC.Tables(0) Is Nothing Then
                                         For Each drCC As DataRow In dsCC.Tables(0).Rows
@@ -384,7 +384,7 @@ Partial Public Class Auditor
                                                 command.Parameters.AddWithValue("@CustID", drCC("ID"))
                                                 command.Connection = conn
                                                 command.Transaction = tran
-                                                oAZArBal = CDbl(command.ExecuteScalar())
+                                                receivableTotal = CDbl(command.ExecuteScalar())
                                                 Acstr = String.Empty
                                             End Using
 
@@ -395,7 +395,7 @@ Partial Public Class Auditor
                                                 command.Parameters.AddWithValue("@CustID", drCC("ID"))
                                                 command.Connection = conn
                                                 command.Transaction = tran
-                                                OAZHistAmount = CDbl(command.ExecuteScalar())
+                                                historyTotal = CDbl(command.ExecuteScalar())
                                                 Acstr = String.Empty
                                             End Using
 
@@ -403,7 +403,7 @@ Partial Public Class Auditor
                                             ' recorded in history, give 150 - 50 = 100. The new
                                             ' entry below adds no amount, and its history
                                             ' adjustment of 100 brings the account to zero.
-                                            oAZZeroBal = oAZArBal - OAZHistAmount
+                                            balance = receivableTotal - historyTotal
 
 
                                             Using command As New SqlCommand()
@@ -438,16 +438,14 @@ Partial Public Class Auditor
 
                                             mylogger.LogMessage(String.Format("HandleUpdateAR: Insert ACCOUNTRECEIVABLE"), Logger.msgPriority.Low, EventLogEntryType.Information)
 
-                                            Dim OAZDiscount As Double = 0
-                                            Dim OAZTaxCharged As Double = 0
-                                            Dim LOAZARId As Double = 0
+                                            Dim receivableID As Double = 0
                                             Dim ldStoreID As Double = 0
                                             Dim lBatchNumber As Double = 0
                                             Dim lCashierID As Double = -99
                                             ' The receivable entry and its history row share this
                                             ' one timestamp.
                                             Dim oHistDate As Date = Now
-                                            Dim AZhistText As String = "No longer dependent acct. Balances to zero."
+                                            Dim historyComment As String = "No longer dependent acct. Balances to zero."
 
                                             Using command As New SqlCommand()
                                                 Acstr = "INSERT INTO [AccountReceivable] ([StoreID], [CustomerID], [Date], [DueDate], [OriginalAmount], [TransactionNumber], "
@@ -460,8 +458,8 @@ Partial Public Class Auditor
                                                 ' session. That ID links the history row below. If
                                                 ' no identity was generated the result is NULL, and
                                                 ' CDbl throws and rolls everything back.
-                                                AZhistInsertText = "SELECT SCOPE_IDENTITY() as ARID"
-                                                command.CommandText = Acstr + "; " + AZhistInsertText
+                                                identityQuery = "SELECT SCOPE_IDENTITY() as ARID"
+                                                command.CommandText = Acstr + "; " + identityQuery
                                                 command.Connection = conn
                                                 command.Transaction = tran
                                                 With command.Parameters
@@ -475,9 +473,9 @@ Partial Public Class Auditor
                                                     .AddWithValue("@Type", 2)
                                                     .AddWithValue("@Balance", 0)
                                                 End With
-                                                LOAZARId = CDbl(command.ExecuteScalar())
+                                                receivableID = CDbl(command.ExecuteScalar())
                                                 Acstr = String.Empty
-                                                AZhistInsertText = String.Empty
+                                                identityQuery = String.Empty
                                             End Using
 
 
@@ -495,11 +493,11 @@ Partial Public Class Auditor
                                                 With command.Parameters
                                                     .Clear()
                                                     .AddWithValue("@StoreID", ldStoreID)
-                                                    .AddWithValue("@AccountReceivableID", LOAZARId)
+                                                    .AddWithValue("@AccountReceivableID", receivableID)
                                                     .AddWithValue("@BatchNumber", lBatchNumber)
-                                                    .AddWithValue("@Amount", oAZZeroBal)
+                                                    .AddWithValue("@Amount", balance)
                                                     .AddWithValue("@PaymentID", 0)
-                                                    .AddWithValue("@Comment", AZhistText)
+                                                    .AddWithValue("@Comment", historyComment)
                                                     .AddWithValue("@CashierID", lCashierID)
                                                     .AddWithValue("@Date", oHistDate)
                                                     .AddWithValue("@HistoryType", 5)        'PaymentAdjustment

@@ -20,7 +20,7 @@ Partial Public Class Auditor
         Dim sqlQuery As String
         Dim sqlUPQuery As String
         Dim sqlCNT As Integer
-        Dim motel As String
+        Dim chargeAccount As String
         Dim custDate As DateTime
         Dim parser As String()
         Dim CustIDs As String()
@@ -45,7 +45,7 @@ Partial Public Class Auditor
             ' indexing.
             parser = Split(Replace(Me.commBuffer, "||", "| |"), "|")
             ' Only "Y", in any case, makes the account type 1 below.
-            motel = UCase(parser(10))
+            chargeAccount = UCase(parser(10))
 
             mylogger.LogMessage(String.Format("HandleUpdateAR"), Logger.msgPriority.Medium, EventLogEntryType.Information)
 
@@ -166,7 +166,7 @@ Partial Public Class Auditor
                             .AddWithValue("@CreditLimit", parser(12))
                             .AddWithValue("@AccountBalance", parser(13))
                             ' Field 10 decides the account type.
-                            If (motel = "Y") Then
+                            If (chargeAccount = "Y") Then
                                 .AddWithValue("@AccountTypeID", 1)
                             Else
                                 .AddWithValue("@AccountTypeID", 0)
