@@ -112,7 +112,7 @@ Partial Public Class Auditor
                     mylogger.LogMessage(String.Format("ERROR! HandleDeleteRx - WS: {0}", ex.ToString), Logger.msgPriority.High, EventLogEntryType.Error)
                 End Try
             Else
-                ' use SQL driect to update the system database
+                ' use SQL direct to update the system database
                 Using myCon As New SqlConnection(connString)
                     myCon.Open()
                     ' One transaction covers the item flag and the customer upsert, so a failure

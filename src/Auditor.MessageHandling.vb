@@ -3,17 +3,12 @@ Imports System.Net
 Imports System.Data.SqlClient
 Imports System.Security.Cryptography
 Imports System.Drawing
-Imports NLRegTalk.FuelToolsNET
 Imports AuditorNET.FuelToolsNET.Logger
 Imports System.Web
 Imports AuditorNET.AuditorWS
 
 Partial Public Class Auditor
     Inherits System.ServiceProcess.ServiceBase
-
-#Region "Global Variables"
-
-#End Region
 
 #Region "Message Handling Functions"
     Private Sub HandleUpdateAccount()

@@ -343,7 +343,7 @@ Partial Public Class Auditor
                                     .AddWithValue("@DateCreated", Now)
                                     .AddWithValue("@SupplierID", 0)
 
-                                    ' FHCP. quantity of zero for noly RX's so they ring up with as "MISC" department
+                                    ' FHCP. quantity of zero for only RX's so they ring up with as "MISC" department
                                     If m_PMSPartner = "FHCP" And bItemExists And iItemQty = 0 Then
                                         .AddWithValue("@Quantity", 0)
                                     Else
