@@ -22,9 +22,7 @@ Partial Public Class Auditor
         Dim batchNumber As Double
         Dim customerID As Double
         Dim arID As Double
-        Dim creditLimit As Double
         Dim payDesc As String
-        Dim SubAccounts As Boolean = False
         Dim nTransType As Double = 0
 
         Try
@@ -70,10 +68,6 @@ Partial Public Class Auditor
             Else
                 amount = tempStrings(2)
                 subAmount = 0
-            End If
-
-            If subAmount > 0 Then
-                SubAccounts = True
             End If
 
             ' Keeps the first 10 characters as the date, skips the 11th, and keeps the rest as the
@@ -153,13 +147,10 @@ Partial Public Class Auditor
                             ' this connection.
                             Dim xRead As SqlDataReader = sqlComm.ExecuteReader()
 
-                            Dim cntr As Integer
                             ' If several rows match, the last one wins. If none match, StoreID
                             ' stays 0.
                             While xRead.Read
-                                cntr += 1
                                 StoreID = xRead("StoreID")
-                                creditLimit = xRead("ID")
                             End While
 
                             xRead.Close()
